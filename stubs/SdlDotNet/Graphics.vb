@@ -91,13 +91,13 @@ Namespace Graphics
             InitVideo()
             Dim modes As New List(Of Size)
             Dim list As IntPtr = SDL_ListModes(IntPtr.Zero, SDL_FULLSCREEN)
-            If list <> New IntPtr(-1) Then
-                ' A list that ends in Nothing, largest first.
-                Dim index As Integer = 0
-                Do Until list = IntPtr.Zero OrElse Marshal.ReadIntPtr(list, index * IntPtr.Size) = IntPtr.Zero
-                    Dim rect As IntPtr = Marshal.ReadIntPtr(list, index * IntPtr.Size)
+            If list <> IntPtr.Zero AndAlso list <> New IntPtr(-1) Then
+                ' SDL's pointers to its modes run largest first, and end in a null one.
+                Dim rect As IntPtr = Marshal.ReadIntPtr(list)
+                Do Until rect = IntPtr.Zero
                     modes.Insert(0, New Size(Marshal.ReadInt16(rect, 4) And &HFFFF, Marshal.ReadInt16(rect, 6) And &HFFFF))
-                    index += 1
+                    list += IntPtr.Size
+                    rect = Marshal.ReadIntPtr(list)
                 Loop
             End If
             Return modes.ToArray
