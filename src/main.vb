@@ -283,6 +283,7 @@ Module main
                 ' The debug overlay is refreshed only in ONLINE and SIGTERM. TERMINAL renders its
                 ' own.
                 If term_debug Then
+                    If Not IsNothing(debug_info) Then debug_info.Dispose()
                     debug_info = term_font.Render(String.Format("MACHINE_{0} # GLYPHS: {1} # SPAWNED: {2}/{3}", machinestate.Peek.ToString, glyphs.Count,
                                                   glyphs_spawned, MIN_GLYPHS_PER_SESSION), Color.Yellow, Color.Blue)
                 End If 'debug visual alert
@@ -300,6 +301,7 @@ Module main
 
                 'blit cmd line
                 If term_debug Then
+                    If Not IsNothing(debug_info) Then debug_info.Dispose()
                     debug_info = term_font.Render(String.Format("MACHINE_{0} # CODE_POS: {1}/{2}", machinestate.Peek.ToString,
                                                                 term_cmd_index, term_cmd.Length), Color.Lime, Color.Blue)
                 End If
@@ -372,10 +374,12 @@ Module main
             Case Key.P
                 ' Keeps the bottom entry, so Peek always has a state.
                 If machinestate.Count > 1 Then
-                    machinestate.Pop()
+                    ' A message ended early is cleared, as a finished one is, so the next starts afresh.
+                    If machinestate.Pop() = MACHINE_STATES.STATE_TERMINAL Then reset_temrinal()
                 End If
             Case Key.D
                 ' Renders before toggling, so debug_info exists when the overlay is first drawn.
+                If Not IsNothing(debug_info) Then debug_info.Dispose()
                 debug_info = term_font.Render(String.Format("machine state:{0}\nglyphs:{1}\nspawned:{2}".Replace("\n", vbCrLf),
                                                             machinestate.Peek.ToString, glyphs.Count, glyphs_spawned), Color.Yellow, Color.Blue)
                 term_debug = term_debug Xor xor_toggle

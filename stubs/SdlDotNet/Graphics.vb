@@ -2,7 +2,9 @@
 ' SDL_ttf (see Native.vb).
 Namespace Graphics
     Public Class Surface
-        Friend ReadOnly Handle As IntPtr
+        Implements IDisposable
+
+        Friend Handle As IntPtr
         ' The display surface belongs to SDL, and is never freed here.
         Private ReadOnly owned As Boolean
 
@@ -76,10 +78,16 @@ Namespace Graphics
             Check(SDL_Flip(Handle))
         End Sub
 
-        Protected Overrides Sub Finalize()
-            If owned Then
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If owned AndAlso Handle <> IntPtr.Zero Then
                 SDL_FreeSurface(Handle)
+                Handle = IntPtr.Zero
             End If
+            GC.SuppressFinalize(Me)
+        End Sub
+
+        Protected Overrides Sub Finalize()
+            Dispose()
         End Sub
     End Class
 
