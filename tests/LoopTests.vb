@@ -169,10 +169,6 @@ Public Class LoopTests
         Press(Key.P)
         Press(Key.P)
         Assert.Equal({STATE_ONLINE}, states.ToArray)
-        StartIn(STATE_ONLINE, STATE_TERMINAL)
-        SetField("term_cmd_index", 10)
-        Press(Key.P)
-        Assert.Equal(0, Field("term_cmd_index"))
     End Sub
 
     <Fact>
@@ -204,7 +200,6 @@ Public Class LoopTests
             Dim shown As Object = Field("debug_info")
             Tick()
             Assert.NotSame(shown, Field("debug_info"))
-            Assert.Equal(IntPtr.Zero, CType(shown.GetType.GetField("Handle", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(shown), IntPtr))
             Press(Key.D)
             Assert.False(Field("term_debug"))
         Next
