@@ -124,9 +124,9 @@ Module main
             ' The first message shown is always the first entry. Later ones are chosen at random.
             Set_Term_Command(0)
 
-            ' Must run before reset_temrinal, because it creates the textlayer that reset erases.
+            ' Must run before reset_terminal, because it creates the textlayer that reset erases.
             buildcharmap(Color.Lime)
-            reset_temrinal()
+            reset_terminal()
 
             machinestate.Push(MACHINE_STATES.STATE_ONLINE)
             machinestate.Push(MACHINE_STATES.STATE_TERMINAL)
@@ -159,7 +159,7 @@ Module main
         Next
     End Sub
 
-    Sub reset_temrinal()
+    Sub reset_terminal()
         term_cmd_index = 0
         term_x_offset = 0
         term_y_offset = 0
@@ -340,7 +340,7 @@ Module main
                 Else
                     ' The finished message is cleared before TERMINAL is popped. The sleep then
                     ' sits above ONLINE for a 31-tick pause.
-                    reset_temrinal()
+                    reset_terminal()
                     machinestate.Pop()
                     sleep(TERM_LINE_PAUSE)
                 End If 'output line
@@ -375,7 +375,7 @@ Module main
                 ' Keeps the bottom entry, so Peek always has a state.
                 If machinestate.Count > 1 Then
                     ' A message ended early is cleared, as a finished one is, so the next starts afresh.
-                    If machinestate.Pop() = MACHINE_STATES.STATE_TERMINAL Then reset_temrinal()
+                    If machinestate.Pop() = MACHINE_STATES.STATE_TERMINAL Then reset_terminal()
                 End If
             Case Key.D
                 ' Renders before toggling, so debug_info exists when the overlay is first drawn.

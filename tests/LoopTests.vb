@@ -91,7 +91,7 @@ Public Class LoopTests
         Assert.Equal(messages(0), saver.StartMessage)
         StartIn(STATE_ONLINE, STATE_TERMINAL)
         main.Set_Term_Command(0)
-        main.reset_temrinal()
+        main.reset_terminal()
         For typed As Integer = 1 To messages(0).Length
             TickWhile(STATE_SLEEP)
             Tick()
