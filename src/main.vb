@@ -179,7 +179,7 @@ Module main
         Dim char_val As Char
 
         For Each char_val In TERM_CHARS
-            charmap.Blit(termfont.Render(CStr(char_val), textcolor, True), New System.Drawing.Point(charstamps * FONT_SIZE, 0))
+            charmap.Blit(termfont.Render(char_val, textcolor, True), New System.Drawing.Point(charstamps * FONT_SIZE, 0))
             charstamps += 1
         Next
         termfont.Close()
@@ -362,8 +362,6 @@ Module main
     End Sub
 
     Sub Kbdown(ByVal sender As Object, ByVal e As KeyboardEventArgs)
-        Dim xor_toggle As Boolean = True
-
         Select Case e.Key
             '-sigterm-
             Case Key.T
@@ -382,7 +380,7 @@ Module main
                 If Not IsNothing(debug_info) Then debug_info.Dispose()
                 debug_info = term_font.Render(String.Format("machine state:{0}\nglyphs:{1}\nspawned:{2}".Replace("\n", vbCrLf),
                                                             machinestate.Peek.ToString, glyphs.Count, glyphs_spawned), Color.Yellow, Color.Blue)
-                term_debug = term_debug Xor xor_toggle
+                term_debug = Not term_debug
             ' Any key other than T, P or D exits.
             Case Else
                 Events.QuitApplication()
@@ -412,8 +410,7 @@ Module main
     End Function
 
     Sub mutate_glyph(ByVal g As glyphbase)
-        Dim mutation_chance As Integer = 0
-        mutation_chance = rng.Next(GLYPH_VOLATILITY_MIN, GLYPH_VOLATILITY_MAX)
+        Dim mutation_chance As Integer = rng.Next(GLYPH_VOLATILITY_MIN, GLYPH_VOLATILITY_MAX)
         ' The chance is 1 to 99, so volatility v changes the glyph on (v-1) of 99 draws. For v = 9
         ' that is about 8%, and v of 0 or 1 never changes.
         If g.Volatility > mutation_chance Then
